@@ -55,6 +55,8 @@ Module Module1
     ''' </summary>
     Public TKMarketUrl As Object = ETMarketProductionUrl
     Public TKOrderUrl As Object = ETOrderProductionUrl
+    '* The base of every request's URL; the TKAPIURL setting in cttk.ini replaces it, and the three above with it.
+    Public TKApiUrl As String = "https://tkapi.tradeking.com/beta/"
     Public TradeKingLoginPage As String = "http://www.tradeking.com"
     Public Const SW_SHOWNORMAL As Short = 1
     Public gblGotVerifier As Boolean
@@ -757,7 +759,7 @@ Module Module1
         ' and lowercasing gives a 32-character hex string such as "9e10...".
         encrypted_string = BitConverter.ToString(encrypted).Replace("-", "").ToLower()
         '* Create the web request
-        myreq = Net.HttpWebRequest.Create("https://tkapi.tradeking.com/beta/trade/submit")
+        myreq = Net.HttpWebRequest.Create(TKApiUrl & "trade/submit")
         '* Create a new HTTP request
         stream = System.Text.Encoding.UTF8.GetBytes(rqbody)
         myreq.Method = "POST"

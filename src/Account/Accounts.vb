@@ -62,7 +62,7 @@ Namespace Account
             sig = sig.ToLower()
 
             Dim baseAddr As Uri
-            baseAddr = New Uri("https://tkapi.tradeking.com/beta/user/profile")
+            baseAddr = New Uri(TKApiUrl & "user/profile")
 
             ' Every header has to be added before GetRequestStream. After that call WebRequest
             ' rejects header changes with InvalidOperationException.
@@ -134,7 +134,7 @@ Namespace Account
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
             Dim baseAddr As Uri
-            baseAddr = New Uri("https://tkapi.tradeking.com/beta/user/summary")
+            baseAddr = New Uri(TKApiUrl & "user/summary")
 
             request = WebRequest.Create(baseAddr)
             bytes = System.Text.Encoding.UTF8.GetBytes(params)
@@ -207,7 +207,7 @@ Namespace Account
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
 
-            Dim request As WebRequest = WebRequest.Create("https://tkapi.tradeking.com/beta/account/balances")
+            Dim request As WebRequest = WebRequest.Create(TKApiUrl & "account/balances")
             ' ContentLength must equal this byte count. Writing more or fewer bytes makes the
             ' request fail.
             bytes = System.Text.Encoding.UTF8.GetBytes(params)
@@ -276,7 +276,7 @@ Namespace Account
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
 
-            baseAddr = New Uri("https://tkapi.tradeking.com/beta/account/balances")
+            baseAddr = New Uri(TKApiUrl & "account/balances")
 
             ' The timestamp and signature in this string must be the ones computed above, or the
             ' values will not agree.
@@ -343,7 +343,7 @@ Namespace Account
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
             Dim baseAddr As Uri
-            baseAddr = New Uri("https://tkapi.tradeking.com/beta/user/summary")
+            baseAddr = New Uri(TKApiUrl & "user/summary")
 
             request = WebRequest.Create(baseAddr)
             bytes = System.Text.Encoding.UTF8.GetBytes(params)
