@@ -337,9 +337,8 @@ Public Class Orders
             ' This exception will be raised if the server didn't return 200 - OK
             If webEx.Response IsNot Nothing Then
 
-                Using errorResponse = DirectCast(webEx.Response, System.Net.HttpWebResponse)
-                    Throw webEx
-                End Using
+                ' The response stays open: the caller reads its WWW-Authenticate header, then closes it.
+                Throw webEx
 
             End If
 
