@@ -1,0 +1,151 @@
+Imports System.Net
+Imports ETradeAPI1.Account
+Imports ETradeAPI1.Order
+Imports Xunit
+
+''' <summary>
+''' The jobs, each through the program's own code against the broker API stand-in: a button of
+''' MainForm for those a user starts there, the public Orders and Accounts calls for the others.
+''' </summary>
+<Collection("Back end")>
+Public Class JobTests
+
+    ReadOnly backEnd As BackEnd
+
+    Public Sub New(ByVal backEnd As BackEnd)
+        Me.backEnd = backEnd
+        backEnd.ResetSettings()
+    End Sub
+
+    <Fact>
+    Public Sub AccountListButtonShowsAndCachesTheAccounts()
+        backEnd.Form.sltList.PerformClick()
+        Assert.Contains("<account>38580002</account>", backEnd.Form.AccountsBox.Text)
+        Assert.Contains("<account>38580002</account>", IO.File.ReadAllText(BackEnd.TKFile("TKAccounts.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AccountListButtonShowsTheBalancesOfTheDefaultAccount()
+        backEnd.Form.sltList.PerformClick()
+        ' 25000.00 cash + 100 AAPL at 190.25 + 250 CSCO at 50.40
+        Assert.Contains("<accountvalue>56625.00</accountvalue>", backEnd.Form.BalancesBox.Text)
+        Assert.Contains("<accountvalue>56625.00</accountvalue>", IO.File.ReadAllText(BackEnd.TKFile("TKBalances.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub PortfolioButtonShowsThePositions()
+        backEnd.Form.sltPortfolio.PerformClick()
+        Assert.Contains("<position symbol=""CSCO"" quantity=""250"" price=""50.40"" marketvalue=""12600.00""", backEnd.Form.PositionsBox.Text)
+        Assert.Contains("CSCO", IO.File.ReadAllText(BackEnd.TKFile("TKPositions.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub OrderButtonShowsTheOrderList()
+        backEnd.Form.sltOrder.PerformClick()
+        Assert.Contains("<order id=""1"" symbol=""GOOG""", backEnd.Form.TextBox1.Text)
+        Assert.Contains("<order id=""1"" symbol=""GOOG""", IO.File.ReadAllText(BackEnd.TKFile("TKOrderList.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub QuotesButtonShowsTheQuotesOfTheSymbolsBox()
+        backEnd.Form.SymbolsBox.Text = "AAPL,BIDU"
+        backEnd.Form.sltMarket.PerformClick()
+        Assert.Contains("<quote symbol=""BIDU"" last=""95.80"" bid=""95.75"" ask=""95.85"" />", backEnd.Form.QuotesBox.Text)
+        Assert.Contains("symbol=""AAPL""", IO.File.ReadAllText(BackEnd.TKFile("TKQUOTES1.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub OrderButtonPlacesEachOrderTheFrontEndWroteOnce()
+        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION1", "buy")
+        WriteTradeKingVariable("TKPLACEORDER_SYMBOL1", "BIDU")
+        WriteTradeKingVariable("TKPLACEORDER_QUANTITY1", "7")
+        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION2", "SELL_SHORT")
+        WriteTradeKingVariable("TKPLACEORDER_SYMBOL2", "MON")
+        WriteTradeKingVariable("TKPLACEORDER_QUANTITY2", "3")
+        backEnd.Form.sltOrder.PerformClick()
+        backEnd.Form.sltOrder.PerformClick()
+        Assert.Contains("symbol=""BIDU"" side=""BUY"" quantity=""7""", IO.File.ReadAllText(BackEnd.TKFile("TKPLACEORDERSTATUS1.txt")))
+        Assert.Contains("symbol=""MON"" side=""SELL_SHORT"" quantity=""3""", IO.File.ReadAllText(BackEnd.TKFile("TKPLACEORDERSTATUS2.txt")))
+        Assert.Equal("", GetTradeKingVariable("TKPLACEORDER_SYMBOL1"))
+        Assert.Single(Text.RegularExpressions.Regex.Matches(backEnd.Form.TextBox1.Text, "symbol=""BIDU"" side=""BUY"" quantity=""7"""))
+    End Sub
+
+    <Fact>
+    Public Sub AnExpiredTokenIsRenewedAndTheCallRetried()
+        WriteTradeKingVariable("oauth_token", "sample_expired_token")
+        WriteTradeKingVariable("oauth_token_secret", "sample_expired_secret")
+        backEnd.Form.sltOrder.PerformClick()
+        Assert.Contains("<order id=""1"" symbol=""GOOG""", backEnd.Form.TextBox1.Text)
+        Assert.NotEqual("sample_expired_token", GetTradeKingVariable("oauth_token"))
+        Assert.NotEqual("", GetTradeKingVariable("oauth_token_secret"))
+    End Sub
+
+    <Fact>
+    Public Sub OrdersArePreviewedAndPlaced()
+        Dim orders As New Orders
+        Dim equity As New Orders.EquityOrderRequest With {.accountId = "38580002", .symbol = "AAPL", .quantity = 4, .orderAction = Orders.EquityOrderAction.SELL}
+        Assert.Contains("estimatedTotalAmount=""761.00""", orders.PreviewEquityOrder("sample_access_token", "sample_token_secret", equity))
+        Dim placed As String = orders.PlaceEquityOrder("sample_access_token", "sample_token_secret", equity)
+        Dim orderNum As String = Text.RegularExpressions.Regex.Match(placed, "orderNum=""(\d+)""").Groups(1).Value
+        Assert.Contains("<order id=""" & orderNum & """ symbol=""AAPL"" side=""SELL"" quantity=""4""", orders.GetOrderList("sample_access_token", "sample_token_secret", "38580002", Nothing, 0))
+        Dim optionOrder As New Orders.OptionOrderRequest With {.accountId = "38580002", .symbol = "GOOG", .quantity = 2, .limitPrice = 3.5, .orderAction = Orders.OptionOrderAction.BUY_OPEN}
+        Assert.Contains("estimatedTotalAmount=""700.0""", orders.PreviewOptionOrder("sample_access_token", "sample_token_secret", optionOrder))
+        Assert.Contains("<PlaceOptionOrderResponse", orders.PlaceOptionOrder("sample_access_token", "sample_token_secret", optionOrder))
+    End Sub
+
+    <Fact>
+    Public Sub AlertsAreListedAndDeleted()
+        Dim accounts As New Accounts
+        Assert.Contains("<alert id=""1"" symbol=""AAPL""", accounts.GetAlerts("sample_access_token", "sample_token_secret", ""))
+        Assert.Contains("<id>2</id>", accounts.DeleteAlert("sample_access_token", "sample_token_secret", "2"))
+        Dim gone = Assert.Throws(Of WebException)(Function() accounts.GetAlerts("sample_access_token", "sample_token_secret", "2"))
+        Assert.Equal(HttpStatusCode.NotFound, DirectCast(gone.Response, HttpWebResponse).StatusCode)
+        Assert.Throws(Of ArgumentNullException)(Function() accounts.DeleteAlert("sample_access_token", "sample_token_secret", ""))
+    End Sub
+
+    <Fact>
+    Public Sub TheProgramStartsAndItsLoadMakesTheTKDirectory()
+        Dim tkDirectory As String = IO.Path.Combine(BackEnd.OutputDirectory, "Logs", "TK")
+        If IO.Directory.Exists(tkDirectory) Then
+            IO.Directory.Delete(tkDirectory, True)
+        End If
+        Using program As Process = Process.Start("mono", """" & IO.Path.Combine(BackEnd.OutputDirectory, "ETradeAPI1.exe") & """")
+            Threading.SpinWait.SpinUntil(Function() IO.Directory.Exists(tkDirectory) OrElse program.HasExited, 30000)
+            Assert.False(program.HasExited)
+            program.Kill()
+        End Using
+        Assert.True(IO.Directory.Exists(tkDirectory))
+    End Sub
+
+    <Fact>
+    Public Sub WithNoAccountTheOrderBoxIsLeftEmpty()
+        WriteTradeKingVariable("TKACCOUNTIDDEFAULT", "")
+        backEnd.Form.TextBox1.Text = "an earlier list"
+        backEnd.Form.sltOrder.PerformClick()
+        Assert.Equal("", backEnd.Form.TextBox1.Text)
+    End Sub
+
+    <Fact>
+    Public Sub AFailedQuoteShowsNoData()
+        backEnd.Form.SymbolsBox.Text = "NOSUCH"
+        backEnd.Form.sltMarket.PerformClick()
+        Assert.Equal("No Data", backEnd.Form.QuotesBox.Text)
+        Assert.Contains("TKQUOTES1=No Data", IO.File.ReadAllText(BackEnd.TKFile("TKQUOTES1.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RequestsSignedWithAWrongSecretAreRefused()
+        Dim secret As String = oauth_consumer_secret
+        oauth_consumer_secret = "wrong"
+        gblTKUserSecret = "wrong"
+        Try
+            Dim oauthCall = Assert.Throws(Of WebException)(Function() New Orders().GetOrderList("sample_access_token", "sample_token_secret", "38580001", Nothing, 0))
+            Assert.Equal(HttpStatusCode.Unauthorized, DirectCast(oauthCall.Response, HttpWebResponse).StatusCode)
+            Dim tkiCall = Assert.Throws(Of WebException)(Function() New Accounts().GetAccountList("", ""))
+            Assert.Equal(HttpStatusCode.Unauthorized, DirectCast(tkiCall.Response, HttpWebResponse).StatusCode)
+        Finally
+            oauth_consumer_secret = secret
+            gblTKUserSecret = secret
+        End Try
+    End Sub
+End Class
