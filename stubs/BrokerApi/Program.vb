@@ -70,7 +70,7 @@ Module Program
                 Return <response><%= From a In data.<account> Select <account id=<%= a.@id %>><%= From p In a.<position> Select Position(p) %></account> %></response>
             Case "POST account/balances"
                 CheckTki(request, body)
-                Return Balances(FindAccount(XElement.Parse(body).<account>.Value))
+                Return Balances(Find("account", XElement.Parse(body).<account>.Value))
             Case "POST trade/submit"
                 CheckTki(request, body)
                 Dim fixml = XElement.Parse(XElement.Parse(body).<trade>.<fixml>.Value)
@@ -97,14 +97,14 @@ Module Program
             Case "GET orderlist"
                 Dim marker As Integer = Val(If(query.FirstOrDefault(Function(p) p.Key = "marker").Value, "0"))
                 Dim count As Integer = Val(If(query.FirstOrDefault(Function(p) p.Key = "count").Value, "10"))
-                Dim orders = FindAccount(parts(1)).<order>.Where(Function(o) CInt(o.@id) > marker).ToList()
+                Dim orders = Find("account", parts(1)).<order>.Where(Function(o) CInt(o.@id) > marker).ToList()
                 Return <GetOrderListResponse><orderList><%= orders.Take(count) %></orderList><%= If(orders.Count > count, <marker><%= orders(count - 1).@id %></marker>, Nothing) %></GetOrderListResponse>
             Case "POST previewequityorder", "POST placeequityorder", "POST previewoptionorder", "POST placeoptionorder"
                 Return EquityOrOptionOrder(parts(0), XElement.Parse(body))
             Case "GET alerts"
-                Return <AlertsResponse><%= If(parts.Length = 1, data.<alert>.ToArray(), {FindAlert(parts(1))}) %></AlertsResponse>
+                Return <AlertsResponse><%= If(parts.Length = 1, data.<alert>.ToArray(), {Find("alert", parts(1))}) %></AlertsResponse>
             Case "DELETE alerts"
-                FindAlert(parts(1)).Remove()
+                Find("alert", parts(1)).Remove()
                 Return <DeleteAlertResponse><result>SUCCESS</result><id><%= parts(1) %></id></DeleteAlertResponse>
             Case "GET quote"
                 Dim detailFlag = query.FirstOrDefault(Function(p) p.Key = "detailFlag").Value
@@ -168,20 +168,15 @@ Module Program
                 Select New KeyValuePair(Of String, String)(Uri.UnescapeDataString(nameValue(0)), Uri.UnescapeDataString(nameValue.ElementAtOrDefault(1) & ""))).ToList()
     End Function
 
-    Function FindAccount(ByVal id As String) As XElement
-        Dim account = data.<account>.FirstOrDefault(Function(a) a.@id = id)
-        If account Is Nothing Then
-            Throw New BrokerError(404, "unknown account " & id)
+    ''' <summary>
+    ''' The account or alert of that id; an unknown one is answered 404.
+    ''' </summary>
+    Function Find(ByVal kind As String, ByVal id As String) As XElement
+        Dim found = data.Elements(kind).FirstOrDefault(Function(e) e.@id = id)
+        If found Is Nothing Then
+            Throw New BrokerError(404, "unknown " & kind & " " & id)
         End If
-        Return account
-    End Function
-
-    Function FindAlert(ByVal id As String) As XElement
-        Dim alert = data.<alert>.FirstOrDefault(Function(a) a.@id = id)
-        If alert Is Nothing Then
-            Throw New BrokerError(404, "unknown alert " & id)
-        End If
-        Return alert
+        Return found
     End Function
 
     Function Amount(ByVal text As String) As Decimal
@@ -223,7 +218,7 @@ Module Program
     ''' not above 0, is refused.
     ''' </summary>
     Function Record(ByVal accountId As String, ByVal symbol As String, ByVal side As String, ByVal quantity As String) As XElement
-        Dim account = FindAccount(accountId)
+        Dim account = Find("account", accountId)
         Dim price As Decimal = LastPrice(symbol)
         If Val(quantity) <= 0 Then
             Throw New BrokerError(400, "quantity must be above 0")
@@ -244,7 +239,7 @@ Module Program
         If body.Name.LocalName.ToLower() <> requestType OrElse Val(field("quantity")) <= 0 Then
             Throw New BrokerError(400, "bad order")
         End If
-        FindAccount(field("accountId"))
+        Find("account", field("accountId"))
         Dim unitPrice As Decimal = LastPrice(field("symbol"))
         If requestType.EndsWith("optionorder") Then
             unitPrice = 100 * Amount(field("limitPrice"))
