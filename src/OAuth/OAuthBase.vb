@@ -43,21 +43,23 @@ Namespace OAuth
                                           ByVal token As String, ByVal tokenSecret As String, ByVal httpMethod As String, _
                                           ByVal timeStamp As String, ByVal nonce As String, ByRef normalizedUrl As String, _
                                           ByRef normalizedRequestParameters As String, ByVal verifier As String) As String
-            Dim parameters As New List(Of KeyValuePair(Of String, String))
+            ' Each parameter as its encoded "name=value"
+            Dim parameters As New List(Of String)
+            Dim add = Sub(name As String, value As String) parameters.Add(UrlEncode(name) & "=" & UrlEncode(value))
             For Each pair As String In url.Query.TrimStart("?"c).Split("&"c)
                 If pair <> "" Then
                     Dim parts() As String = pair.Split(New Char() {"="c}, 2)
-                    parameters.Add(New KeyValuePair(Of String, String)(Uri.UnescapeDataString(parts(0)), If(parts.Length > 1, Uri.UnescapeDataString(parts(1)), "")))
+                    add(Uri.UnescapeDataString(parts(0)), If(parts.Length > 1, Uri.UnescapeDataString(parts(1)), ""))
                 End If
             Next
-            parameters.Add(New KeyValuePair(Of String, String)("tki_userkey", consumerKey))
-            parameters.Add(New KeyValuePair(Of String, String)("oauth_token", token))
-            parameters.Add(New KeyValuePair(Of String, String)("oauth_timestamp", timeStamp))
-            parameters.Add(New KeyValuePair(Of String, String)("oauth_nonce", nonce))
-            parameters.Add(New KeyValuePair(Of String, String)("oauth_version", "1.0"))
-            parameters.Add(New KeyValuePair(Of String, String)("oauth_signature_method", "HMAC-SHA1"))
+            add("tki_userkey", consumerKey)
+            add("oauth_token", token)
+            add("oauth_timestamp", timeStamp)
+            add("oauth_nonce", nonce)
+            add("oauth_version", "1.0")
+            add("oauth_signature_method", "HMAC-SHA1")
             If Not String.IsNullOrEmpty(verifier) Then
-                parameters.Add(New KeyValuePair(Of String, String)("oauth_verifier", verifier))
+                add("oauth_verifier", verifier)
             End If
 
             normalizedUrl = url.Scheme & "://" & url.Host
@@ -65,9 +67,8 @@ Namespace OAuth
                 normalizedUrl &= ":" & url.Port
             End If
             normalizedUrl &= url.AbsolutePath
-            normalizedRequestParameters = String.Join("&", parameters.Select(Function(p) UrlEncode(p.Key) & "=" & UrlEncode(p.Value)) _
-                                                                  .OrderBy(Function(p) p.Substring(0, p.IndexOf("="c)), StringComparer.Ordinal) _
-                                                                  .ThenBy(Function(p) p, StringComparer.Ordinal))
+            normalizedRequestParameters = String.Join("&", parameters.OrderBy(Function(p) p.Substring(0, p.IndexOf("="c)), StringComparer.Ordinal) _
+                                                              .ThenBy(Function(p) p, StringComparer.Ordinal))
 
             Dim signatureBase As String = httpMethod.ToUpper & "&" & UrlEncode(normalizedUrl) & "&" & UrlEncode(normalizedRequestParameters)
             Dim hmac As New Security.Cryptography.HMACSHA1(Text.Encoding.ASCII.GetBytes(UrlEncode(consumerSecret) & "&" & UrlEncode(tokenSecret)))
