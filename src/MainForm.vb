@@ -12,8 +12,9 @@ Public Class MainForm
         gblTKUserKey = tki_userkey
         gblTKUserSecret = oauth_consumer_secret
         '* TKAPIURL, when set, replaces the production base URL of every request
-        If GetTradeKingVariable("TKAPIURL") <> "" Then
-            TKApiUrl = GetTradeKingVariable("TKAPIURL")
+        Dim apiUrl As String = GetTradeKingVariable("TKAPIURL")
+        If apiUrl <> "" Then
+            TKApiUrl = apiUrl
             TKAccountsUrl = TKApiUrl & "user/profile/"
             TKMarketUrl = TKAccountsUrl
             TKOrderUrl = TKAccountsUrl
