@@ -37,8 +37,11 @@ Public Class MainForm
     Private Sub sltOrder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles sltOrder.Click
         Dim i As Integer = 1
         Do While GetTradeKingVariable("TKPLACEORDER_SYMBOL" & i) <> ""
-            PlaceEquityOrder(i)
-            ClearTradeKingVariables("TKPLACEORDER_SYMBOL" & i)
+            Try
+                PlaceEquityOrder(i)
+                ClearTradeKingVariables("TKPLACEORDER_SYMBOL" & i)
+            Catch Excep As Net.WebException
+            End Try
             i += 1
         Loop
         GetOrderList()

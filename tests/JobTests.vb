@@ -56,17 +56,23 @@ Public Class JobTests
 
     <Fact>
     Public Sub OrderButtonPlacesEachOrderTheFrontEndWroteOnce()
-        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION1", "buy")
-        WriteTradeKingVariable("TKPLACEORDER_SYMBOL1", "BIDU")
-        WriteTradeKingVariable("TKPLACEORDER_QUANTITY1", "7")
-        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION2", "SELL_SHORT")
-        WriteTradeKingVariable("TKPLACEORDER_SYMBOL2", "MON")
-        WriteTradeKingVariable("TKPLACEORDER_QUANTITY2", "3")
+        ' The first is refused (no quote for NOPE): it keeps its symbol and the others are placed.
+        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION1", "BUY")
+        WriteTradeKingVariable("TKPLACEORDER_SYMBOL1", "NOPE")
+        WriteTradeKingVariable("TKPLACEORDER_QUANTITY1", "2")
+        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION2", "buy")
+        WriteTradeKingVariable("TKPLACEORDER_SYMBOL2", "BIDU")
+        WriteTradeKingVariable("TKPLACEORDER_QUANTITY2", "7")
+        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION3", "SELL_SHORT")
+        WriteTradeKingVariable("TKPLACEORDER_SYMBOL3", "MON")
+        WriteTradeKingVariable("TKPLACEORDER_QUANTITY3", "3")
         backEnd.Form.sltOrder.PerformClick()
         backEnd.Form.sltOrder.PerformClick()
-        Assert.Contains("symbol=""BIDU"" side=""BUY"" quantity=""7""", IO.File.ReadAllText(BackEnd.TKFile("TKPLACEORDERSTATUS1.txt")))
-        Assert.Contains("symbol=""MON"" side=""SELL_SHORT"" quantity=""3""", IO.File.ReadAllText(BackEnd.TKFile("TKPLACEORDERSTATUS2.txt")))
-        Assert.Equal("", GetTradeKingVariable("TKPLACEORDER_SYMBOL1"))
+        Assert.False(IO.File.Exists(BackEnd.TKFile("TKPLACEORDERSTATUS1.txt")))
+        Assert.Equal("NOPE", GetTradeKingVariable("TKPLACEORDER_SYMBOL1"))
+        Assert.Contains("symbol=""BIDU"" side=""BUY"" quantity=""7""", IO.File.ReadAllText(BackEnd.TKFile("TKPLACEORDERSTATUS2.txt")))
+        Assert.Contains("symbol=""MON"" side=""SELL_SHORT"" quantity=""3""", IO.File.ReadAllText(BackEnd.TKFile("TKPLACEORDERSTATUS3.txt")))
+        Assert.Equal("", GetTradeKingVariable("TKPLACEORDER_SYMBOL2"))
         Assert.Single(Text.RegularExpressions.Regex.Matches(backEnd.Form.TextBox1.Text, "symbol=""BIDU"" side=""BUY"" quantity=""7"""))
     End Sub
 
