@@ -1,8 +1,10 @@
 ' Stand-in for the broker's web API, which can't be reached from here: a console program on
 ' HttpListener at 127.0.0.1 serving the endpoints the program calls under /beta/, from the keys,
 ' tokens, accounts, quotes and alerts in its data file (data.xml beside it unless named). It checks
-' the TKI HMAC-MD5 and the OAuth HMAC-SHA1 signatures, rejects an expired token with token_rejected,
-' renews tokens, records orders and deletes alerts in memory. Each answer is one line of XML.
+' the TKI HMAC-MD5 signature and its timestamp (five minutes either way) and the OAuth HMAC-SHA1
+' signature, reads a query as a form ("+" is a space), rejects an expired token with
+' token_rejected, renews tokens, records orders and deletes alerts in memory. Each answer is one
+' line of XML.
 ' Usage: BrokerApi.exe <port> [data file]
 Imports System.Net
 Imports System.Security.Cryptography
@@ -115,12 +117,13 @@ Module Program
 
     ''' <summary>
     ''' The TKI signature: lower-case hex HMAC-MD5, keyed with the user secret, of the Base64 of the
-    ''' body followed by the TKI_TIMESTAMP header.
+    ''' body followed by the TKI_TIMESTAMP header, whose Unix seconds must be within five minutes of now.
     ''' </summary>
     Sub CheckTki(ByVal request As HttpListenerRequest, ByVal body As String)
         Dim signed As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(body & request.Headers("TKI_TIMESTAMP")))
         Dim hash As Byte() = New HMACMD5(Encoding.ASCII.GetBytes(data.<consumer>.@secret)).ComputeHash(Encoding.ASCII.GetBytes(signed))
-        If request.Headers("TKI_USERKEY") <> data.<consumer>.@key OrElse
+        Dim age As Double = (Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds - Val(request.Headers("TKI_TIMESTAMP"))
+        If request.Headers("TKI_USERKEY") <> data.<consumer>.@key OrElse Math.Abs(age) > 300 OrElse
            request.Headers("TKI_SIGNATURE") <> BitConverter.ToString(hash).Replace("-", "").ToLower() Then
             Throw New BrokerError(401, "TKI signature rejected")
         End If
@@ -165,7 +168,7 @@ Module Program
     Function QueryParameters(ByVal url As Uri) As List(Of KeyValuePair(Of String, String))
         Return (From pair In url.Query.TrimStart("?"c).Split("&"c) Where pair <> ""
                 Let nameValue = pair.Split(New Char() {"="c}, 2)
-                Select New KeyValuePair(Of String, String)(Uri.UnescapeDataString(nameValue(0)), Uri.UnescapeDataString(nameValue.ElementAtOrDefault(1) & ""))).ToList()
+                Select New KeyValuePair(Of String, String)(WebUtility.UrlDecode(nameValue(0)), WebUtility.UrlDecode(nameValue.ElementAtOrDefault(1) & ""))).ToList()
     End Function
 
     ''' <summary>
@@ -245,7 +248,7 @@ Module Program
             unitPrice = 100 * Amount(field("limitPrice"))
         End If
         Dim answer = <order accountId=<%= field("accountId") %> symbol=<%= field("symbol") %> orderAction=<%= field("orderAction") %>
-                         quantity=<%= field("quantity") %> estimatedTotalAmount=<%= Amount(field("quantity")) * unitPrice %>/>
+                         quantity=<%= field("quantity") %> clientOrderId=<%= field("clientOrderId") %> estimatedTotalAmount=<%= Amount(field("quantity")) * unitPrice %>/>
         If requestType.StartsWith("place") Then
             answer.Add(New XAttribute("orderNum", Record(field("accountId"), field("symbol"), field("orderAction"), field("quantity")).@id))
         End If
