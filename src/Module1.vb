@@ -101,6 +101,9 @@ Module Module1
         ' line break. Any failure, including a non-success status that makes GetResponse throw, is
         ' skipped by On Error Resume Next, and the function then returns Nothing.
         myWebPage = myResponseStream.ReadLine
+        '* Release the response and its connection
+        myResponseStream.Close()
+        myhttpWebResponse.Close()
 
         '* Return the web page to the calling procedure
         RetrieveWebPage = myWebPage
@@ -143,7 +146,7 @@ Module Module1
             '   it, and then seek for the end of the value, which is the & which preceeds the next key-
             '   value pair.  For the last key-value pair, which will be expires, the & will not be found.
             myVal = "&"
-            iHtmlValEnd = InStr(iHtmlValStart + 1, inString, myVal)
+            iHtmlValEnd = InStr(iHtmlValStart, inString, myVal)
 
             ' if "&" is not found it is at the end so we set it to one more than the length of the string.
             If iHtmlValEnd = 0 Then
@@ -410,8 +413,8 @@ Module Module1
         Start = Timer                                   ' Set start time.
 
         ' PauseTime is in hundredths of a second: a value of 150 waits until Timer has advanced
-        ' 1.5 seconds.
-        While Timer < Start + PauseTime * 0.01
+        ' 1.5 seconds. Timer starts again at 0 at midnight, so the time passed is taken modulo a day.
+        While (Timer - Start + 86400) Mod 86400 < PauseTime * 0.01
             ' DoEvents keeps the window responsive, which also lets other event handlers run
             ' before Wait returns.
             Application.DoEvents()   ' Yield to other processes.
@@ -744,7 +747,7 @@ Module Module1
         '* Place the Request in the Body
         rqbody = "<request><account>" & gblAccountDefault & "</account><trade><override>true</override><fixml><![CDATA[<FIXML xmlns=" & Chr(34) & "http://www.fixprotocol.org/FIXML-5-0-SP2" & Chr(34) & "><Order TmInForce=" & Chr(34) & "0" & Chr(34) & " Typ=" & Chr(34) & "1" & Chr(34) & " Side=" & Chr(34) & ordside & Chr(34) & " Acct=" & Chr(34) & gblAccountDefault & Chr(34) & "><Instrmt SecTyp=" & Chr(34) & "CS" & Chr(34) & " Sym=" & Chr(34) & GetTradeKingVariable("TKPLACEORDER_SYMBOL" & Trim(i.ToString)) & Chr(34) & "/><OrdQty Qty=" & Chr(34) & GetTradeKingVariable("TKPLACEORDER_QUANTITY" & Trim(i.ToString)) & Chr(34) & "/></Order></FIXML>]]></fixml></trade></request>"
         '* Update the timestamp on each request
-        curtimestamp = CInt((Date.Now - New Date(1970, 1, 1, 0, 0, 0, 0).ToLocalTime).TotalSeconds)
+        curtimestamp = CInt((Date.UtcNow - New Date(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
         '* Create the postdata from the body and curtimestamp
         postdata = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(rqbody & curtimestamp))
         '* Sign the postdata with the consumer secret
@@ -767,8 +770,7 @@ Module Module1
         myreq.Headers.Add("TKI_APPKEY", app_key)
         ' The same curtimestamp value is part of the signed data and is sent in this header, so
         ' both must come from the one value computed above. It holds whole seconds since the Unix
-        ' epoch: ToLocalTime treats the unspecified epoch date as UTC, so subtracting it from
-        ' local Now gives UTC-based seconds, and CInt drops the fraction.
+        ' epoch, taken from UTC now, and CInt rounds away the fraction.
         myreq.Headers.Add("TKI_TIMESTAMP", curtimestamp.ToString)
         myreq.Headers.Add("TKI_SIGNATURE", encrypted_string)
         myreq.ContentType = "application/xml"

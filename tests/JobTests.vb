@@ -33,6 +33,53 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub TheRetiredBalanceCallSendsTheBodyItSignsAndRaisesAFailedConnection()
+        gblAccountDefault = "38580001"
+        Dim apiUrl As String = TKApiUrl
+        Try
+            Using echo As New HttpListener
+                echo.Prefixes.Add("http://127.0.0.1:" & BackEnd.Port + 1 & "/")
+                echo.Start()
+                TKApiUrl = "http://127.0.0.1:" & BackEnd.Port + 1 & "/beta/"
+                Threading.Tasks.Task.Run(Sub()
+                                             Dim context As HttpListenerContext = echo.GetContext()
+                                             Using body As New IO.StreamReader(context.Request.InputStream), answer As New IO.StreamWriter(context.Response.OutputStream)
+                                                 answer.Write(body.ReadToEnd())
+                                             End Using
+                                         End Sub)
+                Assert.Equal("<request><account>38580001</account></request>", New Accounts().xxGetAccountBalance("", "", ""))
+            End Using
+            Assert.Throws(Of WebException)(Function() New Accounts().xxGetAccountBalance("", "", ""))
+        Finally
+            TKApiUrl = apiUrl
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TKITimestampsAreUnixSecondsWhileSummerTimeIsInEffect()
+        ' One of the two zones keeps summer time on any day; neither did on 1970-01-01
+        Dim zone As String = If(TimeZoneInfo.FindSystemTimeZoneById("Europe/Berlin").IsDaylightSavingTime(Date.UtcNow), "Europe/Berlin", "Australia/Sydney")
+        Dim localZone As String = Environment.GetEnvironmentVariable("TZ")
+        WriteTradeKingVariable("TKPLACEORDER_ORDERACTION1", "BUY")
+        WriteTradeKingVariable("TKPLACEORDER_SYMBOL1", "AAPL")
+        WriteTradeKingVariable("TKPLACEORDER_QUANTITY1", "5")
+        backEnd.Form.AccountsBox.Text = ""
+        backEnd.Form.BalancesBox.Text = ""
+        Environment.SetEnvironmentVariable("TZ", zone)
+        TimeZoneInfo.ClearCachedData()
+        Try
+            backEnd.Form.sltList.PerformClick()
+            backEnd.Form.sltOrder.PerformClick()
+        Finally
+            Environment.SetEnvironmentVariable("TZ", localZone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+        Assert.Contains("<account>38580002</account>", backEnd.Form.AccountsBox.Text)
+        Assert.Contains("<accountvalue>56625.00</accountvalue>", backEnd.Form.BalancesBox.Text)
+        Assert.Contains("symbol=""AAPL"" side=""BUY"" quantity=""5""", IO.File.ReadAllText(BackEnd.TKFile("TKPLACEORDERSTATUS1.txt")))
+    End Sub
+
+    <Fact>
     Public Sub PortfolioButtonShowsThePositions()
         backEnd.Form.sltPortfolio.PerformClick()
         Assert.Contains("<position symbol=""CSCO"" quantity=""250"" price=""50.40"" marketvalue=""12600.00""", backEnd.Form.PositionsBox.Text)
@@ -44,6 +91,11 @@ Public Class JobTests
         backEnd.Form.sltOrder.PerformClick()
         Assert.Contains("<order id=""1"" symbol=""GOOG""", backEnd.Form.TextBox1.Text)
         Assert.Contains("<order id=""1"" symbol=""GOOG""", IO.File.ReadAllText(BackEnd.TKFile("TKOrderList.txt")))
+        ' A token with "+", "/" and "=" reaches the broker as it is
+        WriteTradeKingVariable("oauth_token", "sample+plus/slash=")
+        WriteTradeKingVariable("oauth_token_secret", "sample_plus_secret")
+        backEnd.Form.sltOrder.PerformClick()
+        Assert.Contains("<order id=""1"" symbol=""GOOG""", backEnd.Form.TextBox1.Text)
     End Sub
 
     <Fact>
@@ -84,6 +136,13 @@ Public Class JobTests
         Assert.Contains("<order id=""1"" symbol=""GOOG""", backEnd.Form.TextBox1.Text)
         Assert.NotEqual("sample_expired_token", GetTradeKingVariable("oauth_token"))
         Assert.NotEqual("", GetTradeKingVariable("oauth_token_secret"))
+        ' Each renewal gives its connection back, so two more in a row are answered too
+        Dim token As String = GetTradeKingVariable("oauth_token")
+        Dim secret As String = GetTradeKingVariable("oauth_token_secret")
+        Dim oauth As New OAuth.OAuthBase
+        oauth.RenewAccessToken(token, secret)
+        oauth.RenewAccessToken(token, secret)
+        Assert.NotEqual("", token)
     End Sub
 
     <Fact>
@@ -94,9 +153,21 @@ Public Class JobTests
         Dim placed As String = orders.PlaceEquityOrder("sample_access_token", "sample_token_secret", equity)
         Dim orderNum As String = Text.RegularExpressions.Regex.Match(placed, "orderNum=""(\d+)""").Groups(1).Value
         Assert.Contains("<order id=""" & orderNum & """ symbol=""AAPL"" side=""SELL"" quantity=""4""", orders.GetOrderList("sample_access_token", "sample_token_secret", "38580002", Nothing, 0))
-        Dim optionOrder As New Orders.OptionOrderRequest With {.accountId = "38580002", .symbol = "GOOG", .quantity = 2, .limitPrice = 3.5, .orderAction = Orders.OptionOrderAction.BUY_OPEN}
-        Assert.Contains("estimatedTotalAmount=""700.0""", orders.PreviewOptionOrder("sample_access_token", "sample_token_secret", optionOrder))
-        Assert.Contains("<PlaceOptionOrderResponse", orders.PlaceOptionOrder("sample_access_token", "sample_token_secret", optionOrder))
+        Dim optionOrder As New Orders.OptionOrderRequest With {.accountId = "38580002", .clientOrderId = "c7", .symbol = "GOOG", .quantity = 2, .limitPrice = 3.5, .orderAction = Orders.OptionOrderAction.BUY_OPEN}
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim orderUrl As String = TKOrderUrl
+        ' Prices keep their decimal point where the culture writes a comma
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Contains("clientOrderId=""c7"" estimatedTotalAmount=""700.0""", orders.PreviewOptionOrder("sample_access_token", "sample_token_secret", optionOrder))
+            Assert.Contains("<PlaceOptionOrderResponse", orders.PlaceOptionOrder("sample_access_token", "sample_token_secret", optionOrder))
+            ' A connection that fails raises its WebException
+            TKOrderUrl = "http://127.0.0.1:1/"
+            Assert.Throws(Of WebException)(Function() orders.PreviewEquityOrder("sample_access_token", "sample_token_secret", equity))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            TKOrderUrl = orderUrl
+        End Try
     End Sub
 
     <Fact>

@@ -45,7 +45,7 @@ Namespace Account
             ' Seconds since 1970-01-01, with Math.Round using round-half-to-even, so 90.5 becomes
             ' 90 and 91.5 becomes 92. This same string must go into both the signed text and the
             ' TKI_TIMESTAMP header.
-            timestamp = Math.Round(DateTime.Now.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0).ToLocalTime()).TotalSeconds)
+            timestamp = Math.Round(DateTime.UtcNow.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
             ' The signed text is Base64 of params followed by the timestamp. With params "" and
             ' timestamp "1000" it is "MTAwMA==".
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
@@ -78,6 +78,7 @@ Namespace Account
             ' and no body bytes follow.
             request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
+            requestStream.Close()
             response = request.GetResponse()
             br = response.GetResponseStream()
             reader = New StreamReader(br)
@@ -124,7 +125,7 @@ Namespace Account
             oauth_signature = gblTKUserSecret
             gblAccountDefault = GetTradeKingVariable("TKACCOUNTDEFAULT")
             params = ""
-            timestamp = Math.Round(DateTime.Now.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0).ToLocalTime()).TotalSeconds)
+            timestamp = Math.Round(DateTime.UtcNow.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
 
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
             Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(oauth_signature))
@@ -146,6 +147,7 @@ Namespace Account
             request.ContentType = "application/xml"
             request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
+            requestStream.Close()
             response = request.GetResponse()
             br = response.GetResponseStream()
             reader = New StreamReader(br)
@@ -157,13 +159,13 @@ Namespace Account
         End Function
 
         ''' <summary>
-        ''' Private, and called only by xxGetAccountBalance. The account number in the body is
-        ''' fixed.
+        ''' Private, and called only by xxGetAccountBalance. The body holds the default account,
+        ''' as the text that xxGetAccountBalance signs does.
         ''' </summary>
         Private Function constructGetBalanceXML() As String
             Dim sb As StringBuilder = New StringBuilder()
 
-            sb.Append("<request><account>1234-5678</account></request>" _
+            sb.Append("<request><account>" & gblAccountDefault & "</account></request>" _
                       )
 
             Return sb.ToString
@@ -196,7 +198,7 @@ Namespace Account
             gblAccountDefault = GetTradeKingVariable("TKACCOUNTDEFAULT")
             Dim params As String = "<request><account>" & gblAccountDefault & "</account></request>"
 
-            timestamp = Math.Round(DateTime.Now.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0).ToLocalTime()).TotalSeconds)
+            timestamp = Math.Round(DateTime.UtcNow.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
             ' Here the signed text includes the XML body. Any change to params after this line
             ' means the body sent no longer matches the signature.
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
@@ -267,7 +269,7 @@ Namespace Account
 
             ' CInt also rounds half to even. The value is held as a Double and formatted with CStr
             ' for the header.
-            timeStamp = CInt((DateTime.Now - New DateTime(1970, 1, 1, 0, 0, 0, 0).ToLocalTime()).TotalSeconds)
+            timeStamp = CInt((DateTime.UtcNow - New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(paramsUnsorted & timeStamp))
             hmac = New HMACMD5(ASCIIEncoding.ASCII.GetBytes(signature))
             input = Encoding.ASCII.GetBytes(sig_str)
@@ -286,8 +288,7 @@ Namespace Account
             Try
                 result = oauth.MakeHTTPCall(baseAddr, "POST", otherHeader, normalizedRequestParameters, timeStamp, sig)
             Catch e As WebException
-                ' A WebException with no response is caught and not rethrown, so result stays
-                ' Nothing.
+                ' A WebException with no response is rethrown as it is.
                 If e.Response IsNot Nothing Then
                     Dim response As HttpWebResponse = Nothing
                     Try
@@ -301,6 +302,8 @@ Namespace Account
                             response.Close()
                         End If
                     End Try
+                Else
+                    Throw e
                 End If
             End Try
 
@@ -333,7 +336,7 @@ Namespace Account
             userkey = gblTKUserKey
             oauth_signature = gblTKUserSecret
             params = ""
-            timestamp = Math.Round(DateTime.Now.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0).ToLocalTime()).TotalSeconds)
+            timestamp = Math.Round(DateTime.UtcNow.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
 
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
             Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(oauth_signature))
@@ -355,6 +358,7 @@ Namespace Account
             request.ContentType = "application/xml"
             request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
+            requestStream.Close()
             response = request.GetResponse()
             br = response.GetResponseStream()
             reader = New StreamReader(br)
@@ -388,7 +392,7 @@ Namespace Account
 
             ' The signature is URL-encoded so characters such as + or = survive in the query
             ' string. The method named there must be the one GenerateSignature used.
-            Dim fullHTTPget As String = requestUri.ToString & "?tki_userkey=" & tki_userkey & "&oauth_token=" + oauth_access_token + "&oauth_timestamp=" + timestamp + "&oauth_nonce=" + nonce + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(oauth_signature)
+            Dim fullHTTPget As String = requestUri.ToString & "?tki_userkey=" & tki_userkey & "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timestamp + "&oauth_nonce=" + nonce + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(oauth_signature)
             Dim encodedSignature As String = oauth.UrlEncode(oauth_signature)
 
             Dim responseText As String = Nothing
@@ -396,8 +400,7 @@ Namespace Account
                 ' All signed values travel in the query string, so the header argument is empty.
                 responseText = oauth.MakeHTTPCall(New Uri(fullHTTPget), "GET", "", "", timestamp, oauth_signature)
             Catch e As WebException
-                ' When there is no error response the exception is swallowed and Nothing is
-                ' returned.
+                ' When there is no error response the exception is rethrown as it is.
                 If e.Response IsNot Nothing Then
                     Dim response As HttpWebResponse = Nothing
                     Try
@@ -409,6 +412,8 @@ Namespace Account
                             response.Close()
                         End If
                     End Try
+                Else
+                    Throw e
                 End If
             End Try
 
@@ -446,7 +451,7 @@ Namespace Account
             Try
                 responseText = oauth.MakeHTTPCall(New Uri(baseAddr), "DELETE", Authorization, "", timestamp, oauth_signature)
             Catch e As WebException
-                ' With no error response the exception is swallowed and Nothing is returned.
+                ' With no error response the exception is rethrown as it is.
                 If e.Response IsNot Nothing Then
                     Dim response As HttpWebResponse = Nothing
                     Try
@@ -458,6 +463,8 @@ Namespace Account
                             response.Close()
                         End If
                     End Try
+                Else
+                    Throw e
                 End If
             End Try
 

@@ -26,7 +26,7 @@ Public Class MarketData
         Dim verifier As String = Nothing
 
         Dim res = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "GET", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
-        Dim finalUrl = uri.ToString() + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth_access_token + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
+        Dim finalUrl = uri.ToString() + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
         Return oauth.MakeHTTPCall(New Uri(finalUrl), "GET", Nothing, "", timeStamp, res)
     End Function
 

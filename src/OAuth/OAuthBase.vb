@@ -110,7 +110,7 @@ Namespace OAuth
             Dim timeStamp As String = GenerateTimeStamp()
             Dim nonce As String = GenerateNonce()
             Dim signature As String = GenerateSignature(url, tki_userkey, oauth_consumer_secret, token, tokenSecret, "GET", timeStamp, nonce, Nothing, Nothing, Nothing)
-            Dim answer As String = RetrieveWebPage(url.ToString & "?tki_userkey=" & tki_userkey & "&oauth_token=" & token & "&oauth_timestamp=" & timeStamp & "&oauth_nonce=" & nonce & "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" & UrlEncode(signature))
+            Dim answer As String = RetrieveWebPage(url.ToString & "?tki_userkey=" & tki_userkey & "&oauth_token=" & UrlEncode(token) & "&oauth_timestamp=" & timeStamp & "&oauth_nonce=" & nonce & "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" & UrlEncode(signature))
             token = RetrieveHtmlValue(answer, "oauth_token")
             tokenSecret = RetrieveHtmlValue(answer, "oauth_token_secret")
             WriteTradeKingVariable("oauth_token", token)

@@ -94,9 +94,9 @@ Public Class Orders
         sb.Append("<EquityOrderRequest>")
         sb.Append("<accountId>" + orderRequest.accountId + "</accountId>")
         ' Numeric fields are joined with "&", so an unset price is sent as "0" rather than as an
-        ' empty element.
-        sb.Append("<limitPrice>" & orderRequest.limitPrice & "</limitPrice>")
-        sb.Append("<stopPrice>" & orderRequest.stopPrice & "</stopPrice>")
+        ' empty element. Prices are written with a decimal point whatever the culture.
+        sb.Append("<limitPrice>" & orderRequest.limitPrice.ToString(Globalization.CultureInfo.InvariantCulture) & "</limitPrice>")
+        sb.Append("<stopPrice>" & orderRequest.stopPrice.ToString(Globalization.CultureInfo.InvariantCulture) & "</stopPrice>")
         sb.Append("<stopLimitPrice></stopLimitPrice>")
         sb.Append("<clientOrderId>" + orderRequest.clientOrderId + "</clientOrderId>")
         sb.Append("<allOrNone>" + orderRequest.allOrNone.ToString + "</allOrNone>")
@@ -130,9 +130,10 @@ Public Class Orders
         End If
         sb.Append("<OptionOrderRequest>")
         sb.Append("<accountId>" + orderRequest.accountId + "</accountId>")
-        sb.Append("<limitPrice>" & orderRequest.limitPrice & "</limitPrice>")
-        sb.Append("<stopPrice>" & orderRequest.stopPrice & "</stopPrice>")
+        sb.Append("<limitPrice>" & orderRequest.limitPrice.ToString(Globalization.CultureInfo.InvariantCulture) & "</limitPrice>")
+        sb.Append("<stopPrice>" & orderRequest.stopPrice.ToString(Globalization.CultureInfo.InvariantCulture) & "</stopPrice>")
         sb.Append("<stopLimitPrice></stopLimitPrice>")
+        sb.Append("<clientOrderId>" + orderRequest.clientOrderId + "</clientOrderId>")
         sb.Append("<allOrNone>" + orderRequest.allOrNone.ToString + "</allOrNone>")
         sb.Append("<quantity>" & orderRequest.quantity & "</quantity>")
         sb.Append("<reserveOrder>" + orderRequest.reserveOrder.ToString + "</reserveOrder>")
@@ -142,7 +143,7 @@ Public Class Orders
         sb.Append("<symbolInfo>")
         sb.Append("<symbol>" + orderRequest.symbol + "</symbol>")
         sb.Append("<callOrPut>" + orderRequest.callOrPut.ToString + "</callOrPut>")
-        sb.Append("<strikePrice>" & orderRequest.strikePrice & "</strikePrice>")
+        sb.Append("<strikePrice>" & orderRequest.strikePrice.ToString(Globalization.CultureInfo.InvariantCulture) & "</strikePrice>")
         sb.Append("<expirationYear>" & orderRequest.expirationYear & "</expirationYear>")
         sb.Append("<expirationMonth>" & orderRequest.expirationMonth & "</expirationMonth>")
         sb.Append("<expirationDay>" & orderRequest.expirationDay & "</expirationDay>")
@@ -187,12 +188,14 @@ Public Class Orders
         Catch webEx As System.Net.WebException
             ' This exception will be raised if the server didn't return 200 - OK
             If webEx.Response IsNot Nothing Then
-                ' Only failures that carry a response are rethrown, and the Using closes that
-                ' response on the way out. When there is no response, such as a failed connection,
-                ' the exception is dropped and the method returns Nothing.
+                ' A failure that carries a response is rethrown, and the Using closes that
+                ' response on the way out. One without a response, such as a failed connection,
+                ' is rethrown as it is.
                 Using errorResponse = DirectCast(webEx.Response, System.Net.HttpWebResponse)
                     Throw webEx
                 End Using
+            Else
+                Throw webEx
             End If
 
         End Try
@@ -223,6 +226,8 @@ Public Class Orders
                 Using errorResponse = DirectCast(webEx.Response, System.Net.HttpWebResponse)
                     Throw webEx
                 End Using
+            Else
+                Throw webEx
             End If
 
         End Try
@@ -251,6 +256,8 @@ Public Class Orders
                 Using errorResponse = DirectCast(webEx.Response, System.Net.HttpWebResponse)
                     Throw webEx
                 End Using
+            Else
+                Throw webEx
             End If
 
         End Try
@@ -278,6 +285,8 @@ Public Class Orders
                 Using errorResponse = DirectCast(webEx.Response, System.Net.HttpWebResponse)
                     Throw webEx
                 End Using
+            Else
+                Throw webEx
             End If
 
         End Try
@@ -295,7 +304,7 @@ Public Class Orders
         End If
         url = url + "/" + accountNo
         If (Not String.IsNullOrEmpty(marker)) Then
-            url = url + "?marker=" + marker
+            url = url + "?marker=" + oauth.UrlEncode(marker)
         End If
 
         ' A count of zero or less omits the parameter. For example, marker "m1" with count 25
@@ -326,9 +335,9 @@ Public Class Orders
         ' Nothing. Use "&" when a marker or count query already exists and "?" otherwise, e.g.
         ' "orderlist/123?count=25&tki_userkey=..." versus "orderlist/123?tki_userkey=...".
         If (url.Contains("?")) Then
-            finalUrl = finalUrl + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth_access_token + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
+            finalUrl = finalUrl + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
         Else
-            finalUrl = finalUrl + "?tki_userkey=" + tki_userkey + "&oauth_token=" + oauth_access_token + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
+            finalUrl = finalUrl + "?tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
         End If
         Try
 
@@ -339,7 +348,8 @@ Public Class Orders
 
                 ' The response stays open: the caller reads its WWW-Authenticate header, then closes it.
                 Throw webEx
-
+            Else
+                Throw webEx
             End If
 
         End Try
