@@ -343,14 +343,9 @@ Public Class Orders
 
             responseStr = oauth.MakeHTTPCall(New Uri(finalUrl), "GET", headerInfo, "", timeStamp, res)
         Catch webEx As System.Net.WebException
-            ' This exception will be raised if the server didn't return 200 - OK
-            If webEx.Response IsNot Nothing Then
-
-                ' The response stays open: the caller reads its WWW-Authenticate header, then closes it.
-                Throw webEx
-            Else
-                Throw webEx
-            End If
+            ' This exception will be raised if the server didn't return 200 - OK. It is rethrown
+            ' with any response left open: the caller reads its WWW-Authenticate header, then closes it.
+            Throw webEx
 
         End Try
 
