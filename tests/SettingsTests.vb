@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' J10: settings in cttk.ini and the cache files beside it, through Module1's own procedures, on
+''' Settings in cttk.ini and the cache files beside it, through Module1's own procedures, on
 ''' the kernel32 and Scripting.FileSystemObject stand-ins.
 ''' </summary>
 <Collection("Back end")>
