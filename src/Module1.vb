@@ -353,7 +353,6 @@ Module Module1
 
         '* Begin Local Variable Declarations************************************************************************
         Dim counter As Integer
-        Dim KeyValue As String = Space(255)
         Dim ValueReturned As String = Space(5000)
         Dim WriteFile As String = gblTKDirectory & "\cttk.ini"
         '* End Local Variable Declarations*************************************************************************
@@ -381,7 +380,7 @@ Module Module1
 
         '* Begin Local Variable Declarations******************************************************************************
         Dim myHtmlPage As String
-        '* End Local Variable DeclarationsX*
+        '* End Local Variable Declarations
 
         oauth_token = RetrieveHtmlValue(inline, "oauth_token")
         ' The ByRef parameters oauth_token and oauth_token_secret hide the module fields of the
@@ -408,7 +407,7 @@ Module Module1
 
         '* Begin Local Variable Declarations******************************************************************************
         Dim Start
-        '* End Local Variable DeclarationsX*
+        '* End Local Variable Declarations
 
         Start = Timer                                   ' Set start time.
 
@@ -447,7 +446,6 @@ Module Module1
         '* End Local Variable Declarations
 
         '* Get values from tradeking.ini that will allow for an account list
-        strContent = Nothing
         '* Get the Access Token and Access Token Secret from the TradeKing cache file.
         strAccessToken = GetTradeKingVariable("oauth_token")
         strAccessTokenSecret = GetTradeKingVariable("oauth_token_secret")
@@ -514,8 +512,6 @@ Module Module1
         '* End Local Variable Declarations
 
         '* Get values from tradeking.ini that will allow for an account list
-        strBalances = Nothing
-        strDefaultAccount = Nothing
         '* Get the Access Token and Access Token Secret from the TradeKing cache file.
         strAccessToken = GetTradeKingVariable("oauth_token")
         strAccessTokenSecret = GetTradeKingVariable("oauth_token_secret")
@@ -576,15 +572,15 @@ Module Module1
         Dim strDefaultAccount As String = Nothing
         Dim strAccessToken As String
         Dim strAccessTokenSecret As String
-        Dim strResponsePageNumber As String = Nothing
-        Dim strResponsePageSize As String = Nothing
-        Dim strResponseView As String = Nothing
-        Dim strResponseSortFiels As String = Nothing
-        Dim strResponseSortOrder As String = Nothing
-        Dim strResponseSortOrder2 As String = Nothing
-        Dim strResponseSortFields2 As String = Nothing
-        Dim strResponseSortOrder3 As String = Nothing
-        Dim strResponseSortFields3 As String = Nothing
+        Dim strCount As String = Nothing
+        Dim strMarker As String = Nothing
+        Dim strSymbol As String = Nothing
+        Dim strTypeCode As String = Nothing
+        Dim strCallOrPut As String = Nothing
+        Dim strStrikePrice As String = Nothing
+        Dim strExpirationYear As String = Nothing
+        Dim strExpirationMonth As String = Nothing
+        Dim strExpirationDay As String = Nothing
         '* End Local Variable Declarations
         '* Get values from tradeking.ini that will allow for an account list
         '* Get the Access Token and Access Token Secret from the TradeKing cache file.
@@ -593,7 +589,7 @@ Module Module1
         strDefaultAccount = GetTradeKingVariable("TKACCOUNTIDDEFAULT")
         '* Try calling the API to retrieve positions.
         Try
-            strPositions = Accounts.GetAccountPositions(strAccessToken, strAccessTokenSecret, strDefaultAccount, strResponsePageNumber, strResponsePageSize, strResponseView, strResponseSortFiels, strResponseSortOrder, strResponseSortOrder2, strResponseSortFields2, strResponseSortOrder3, strResponseSortFields3)
+            strPositions = Accounts.GetAccountPositions(strAccessToken, strAccessTokenSecret, strDefaultAccount, strCount, strMarker, strSymbol, strTypeCode, strCallOrPut, strStrikePrice, strExpirationYear, strExpirationMonth, strExpirationDay)
             MainForm.PositionsBox.Text = strPositions
             WriteTradeKingVariable("TKPOSITIONS", strPositions)
             '* Possible Access Token rejection.  If so, renew it.
@@ -609,7 +605,7 @@ Module Module1
                         '* The Access Token has been rejected - renew it.
                         strPositions = AccountsOAuth.RenewAccessToken(strAccessToken, strAccessTokenSecret)
                         '* Retry the original call to the API.
-                        strPositions = Accounts.GetAccountPositions(strAccessToken, strAccessTokenSecret, strDefaultAccount, strResponsePageNumber, strResponsePageSize, strResponseView, strResponseSortFiels, strResponseSortOrder, strResponseSortOrder2, strResponseSortFields2, strResponseSortOrder3, strResponseSortFields3)
+                        strPositions = Accounts.GetAccountPositions(strAccessToken, strAccessTokenSecret, strDefaultAccount, strCount, strMarker, strSymbol, strTypeCode, strCallOrPut, strStrikePrice, strExpirationYear, strExpirationMonth, strExpirationDay)
                         MainForm.PositionsBox.Text = strPositions
                         WriteTradeKingVariable("TKPOSITIONS", strPositions)
                     End If
@@ -648,7 +644,6 @@ Module Module1
         strAccessTokenSecret = GetTradeKingVariable("oauth_token_secret")
         Orders = New Orders
         'Get the account info
-        strDefaultAccount = Nothing
         ' defualt account can be removed from the call if the string is empty
         strDefaultAccount = GetTradeKingVariable("TKACCOUNTIDDEFAULT")
         strWhichOrders = Nothing ' See OrdersDemo for examples of how to call this method with orderIds values to specify which orders to return.
@@ -707,11 +702,11 @@ Module Module1
         Dim rqbody As String
         Dim consumer_secret As String
         Dim postdata As String
-        Dim utf8 As Byte()
-        Dim buffer As System.IO.Stream
-        Dim encrypted As Byte()
-        Dim mycrypt As System.Security.Cryptography.HMACMD5
-        Dim stream As Byte()
+        Dim postbytes As Byte()
+        Dim responsestream As System.IO.Stream
+        Dim hash As Byte()
+        Dim hmac As System.Security.Cryptography.HMACMD5
+        Dim bodybytes As Byte()
         Dim reqstream As System.IO.Stream
         Dim responsereader As System.IO.StreamReader
         Dim myreq As System.Net.WebRequest
@@ -720,7 +715,7 @@ Module Module1
         Dim buysell As String
         Dim ordside As Integer
         Dim curtimestamp As Double
-        Dim encrypted_string As String
+        Dim signature As String
 
         '* "key" and "secret" comes from the OAuth call, to TradeKing, during the connect to TradeKing page load
         key = gblTKUserKey
@@ -751,20 +746,20 @@ Module Module1
         '* Create the postdata from the body and curtimestamp
         postdata = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(rqbody & curtimestamp))
         '* Sign the postdata with the consumer secret
-        mycrypt = New System.Security.Cryptography.HMACMD5(System.Text.Encoding.ASCII.GetBytes(consumer_secret))
+        hmac = New System.Security.Cryptography.HMACMD5(System.Text.Encoding.ASCII.GetBytes(consumer_secret))
         ' The signature is HMAC-MD5 keyed with the ASCII bytes of the consumer secret, taken over
         ' the ASCII bytes of the Base64 text of the body followed by the timestamp digits. Base64
         ' output is plain ASCII, so that step loses nothing, but any non-ASCII character in the
         ' secret becomes "?" before keying.
-        utf8 = System.Text.Encoding.ASCII.GetBytes(postdata)
-        encrypted = mycrypt.ComputeHash(utf8)
+        postbytes = System.Text.Encoding.ASCII.GetBytes(postdata)
+        hash = hmac.ComputeHash(postbytes)
         ' BitConverter renders the 16 hash bytes as text such as "9E-10-..."; removing the dashes
         ' and lowercasing gives a 32-character hex string such as "9e10...".
-        encrypted_string = BitConverter.ToString(encrypted).Replace("-", "").ToLower()
+        signature = BitConverter.ToString(hash).Replace("-", "").ToLower()
         '* Create the web request
         myreq = Net.HttpWebRequest.Create(TKApiUrl & "trade/submit")
         '* Create a new HTTP request
-        stream = System.Text.Encoding.UTF8.GetBytes(rqbody)
+        bodybytes = System.Text.Encoding.UTF8.GetBytes(rqbody)
         myreq.Method = "POST"
         myreq.Headers.Add("TKI_USERKEY", key)
         myreq.Headers.Add("TKI_APPKEY", app_key)
@@ -772,21 +767,21 @@ Module Module1
         ' both must come from the one value computed above. It holds whole seconds since the Unix
         ' epoch, taken from UTC now, and CInt rounds away the fraction.
         myreq.Headers.Add("TKI_TIMESTAMP", curtimestamp.ToString)
-        myreq.Headers.Add("TKI_SIGNATURE", encrypted_string)
+        myreq.Headers.Add("TKI_SIGNATURE", signature)
         myreq.ContentType = "application/xml"
         ' ContentLength must be the UTF-8 byte count of rqbody, not its character count; a symbol
         ' or account with a non-ASCII character makes the two differ.
-        myreq.ContentLength = stream.Length
+        myreq.ContentLength = bodybytes.Length
         '* Execute the HTTP request
         reqstream = myreq.GetRequestStream()
-        reqstream.Write(stream, 0, stream.Length)
+        reqstream.Write(bodybytes, 0, bodybytes.Length)
         reqstream.Close()
         ' This method has no error handler: a rejected order reaches the caller as a WebException,
         ' and TKPLACEORDERSTATUS<i> is then not rewritten, so any earlier status file for this
         ' index remains.
         responsedata = myreq.GetResponse()
-        buffer = responsedata.GetResponseStream()
-        responsereader = New System.IO.StreamReader(buffer)
+        responsestream = responsedata.GetResponseStream()
+        responsereader = New System.IO.StreamReader(responsestream)
         content = responsereader.ReadToEnd()
         System.Console.WriteLine(content)
         '* Write the returned string to the response stream object
@@ -794,7 +789,7 @@ Module Module1
         '* Close the stream object
         responsereader.Close()
         '* Release the HTTP response
-        buffer.Close()
+        responsestream.Close()
         responsedata.Close()
 
     End Sub
@@ -811,9 +806,9 @@ Module Module1
     Public Sub GetQuotes(ByVal QuoteFileNumber As Integer, ByVal SymbolList As String)
         '*Attempt to delete the quote file called etquotes1.txt in the Logs/TK directory
         Try
-            Dim strAccountsFile As String
-            strAccountsFile = gblTKDirectory & "\etquotes" & Trim(QuoteFileNumber.ToString) & ".txt"
-            DeleteTradeKingFile(strAccountsFile)
+            Dim strQuotesFile As String
+            strQuotesFile = gblTKDirectory & "\etquotes" & Trim(QuoteFileNumber.ToString) & ".txt"
+            DeleteTradeKingFile(strQuotesFile)
         Finally
         End Try
         '* Begin Local Variable Declarations
@@ -822,9 +817,7 @@ Module Module1
         Dim strAccessToken As String
         Dim strAccessTokenSecret As String
         Dim strContent As String = Nothing
-        ' The fixed array symbolsList and the parameter SymbolList differ by one letter; both are
-        ' passed to GetQuotes.
-        Dim symbolsList() As String = {"GOOG", "AAPL", "CSCO", "BIDU", "MON"}
+        Dim defaultSymbols() As String = {"GOOG", "AAPL", "CSCO", "BIDU", "MON"}
         Dim detailFlag As String = "ALL"
         '* End Local Variable Declarations
 
@@ -832,7 +825,7 @@ Module Module1
         strAccessToken = GetTradeKingVariable("oauth_token")
         strAccessTokenSecret = GetTradeKingVariable("oauth_token_secret")
         Try
-            strContent = QuotesAPI.GetQuotes(strAccessToken, strAccessTokenSecret, detailFlag, symbolsList, SymbolList)
+            strContent = QuotesAPI.GetQuotes(strAccessToken, strAccessTokenSecret, detailFlag, defaultSymbols, SymbolList)
             MainForm.QuotesBox.Text = strContent
             ' QuoteFileNumber should be zero or more: 2 writes TKQUOTES2.txt, while -1 gives the
             ' key TKQUOTES-1, which WriteTradeKingVariable stores in cttk.ini instead.
@@ -855,7 +848,7 @@ Module Module1
                         '* The Access Token has been rejected - renew it.
                         strContent = quotesOAuth.RenewAccessToken(strAccessToken, strAccessTokenSecret)
                         '* Retry the original call to the API, with the new Access Tokens.
-                        strContent = QuotesAPI.GetQuotes(strAccessToken, strAccessTokenSecret, detailFlag, symbolsList, SymbolList)
+                        strContent = QuotesAPI.GetQuotes(strAccessToken, strAccessTokenSecret, detailFlag, defaultSymbols, SymbolList)
                         MainForm.QuotesBox.Text = strContent
                         WriteTradeKingVariable("TKQUOTES" & Trim(QuoteFileNumber.ToString), strContent)
                     Else
