@@ -20,10 +20,8 @@ Namespace Account
         Public Function GetAccountList(ByVal oauth_access_token As String, _
                                         ByVal oauth_access_secret As String) As String
             Dim api_key As String = "YOUR_API_KEY"
-            Dim sig_key As String
             Dim sig_str As String
             Dim input As Byte()
-            Dim br As IO.Stream
             Dim bytes As Byte()
             Dim data As Byte()
             Dim request As WebRequest
@@ -36,11 +34,11 @@ Namespace Account
             Dim timestamp As String
             Dim params As String
             Dim userkey As String
-            Dim oauth_signature As String
+            Dim usersecret As String
             ' The key and secret come from the globals, not from the oauth_access_token and
             ' oauth_access_secret parameters.
             userkey = gblTKUserKey
-            oauth_signature = gblTKUserSecret
+            usersecret = gblTKUserSecret
             params = ""
             ' Seconds since 1970-01-01, with Math.Round using round-half-to-even, so 90.5 becomes
             ' 90 and 91.5 becomes 92. This same string must go into both the signed text and the
@@ -51,9 +49,9 @@ Namespace Account
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
             ' The HMAC key is the ASCII bytes of the user secret. ASCIIEncoding turns any
             ' non-ASCII character into "?" before hashing.
-            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(oauth_signature))
+            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(usersecret))
             input = Encoding.ASCII.GetBytes(sig_str)
-            data = (hmac.ComputeHash(input))
+            data = hmac.ComputeHash(input)
             ' BitConverter gives "AB-01-..." in uppercase. Removing the dashes and lowercasing
             ' turns the 16-byte MD5 into 32 lowercase hex characters, so bytes AB 01 become
             ' "ab01".
@@ -71,7 +69,7 @@ Namespace Account
             request.Method = "POST"
             request.Headers.Add("TKI_USERKEY", userkey)
             request.Headers.Add("TKI_APPKEY", api_key)
-            request.Headers.Add("TKI_TIMESTAMP", timestamp.ToString())
+            request.Headers.Add("TKI_TIMESTAMP", timestamp)
             request.Headers.Add("TKI_SIGNATURE", sig)
             request.ContentType = "application/xml"
             ' ContentLength counts UTF-8 bytes, not characters. Here params is empty, so it is 0
@@ -80,11 +78,11 @@ Namespace Account
             requestStream = request.GetRequestStream()
             requestStream.Close()
             response = request.GetResponse()
-            br = response.GetResponseStream()
-            reader = New StreamReader(br)
+            responseStream = response.GetResponseStream()
+            reader = New StreamReader(responseStream)
             responseFromServer = reader.ReadToEnd()
             reader.Close()
-            br.Close()
+            responseStream.Close()
             ' Closing the response last releases the connection. Closing the reader also closes
             ' the stream beneath it.
             response.Close()
@@ -104,10 +102,8 @@ Namespace Account
                                         ByVal expirationMonth As String, _
                                         ByVal expirationDay As String) As String
             Dim api_key As String = "YOUR_API_KEY"
-            Dim sig_key As String
             Dim sig_str As String
             Dim input As Byte()
-            Dim br As IO.Stream
             Dim bytes As Byte()
             Dim data As Byte()
             Dim request As WebRequest
@@ -119,18 +115,18 @@ Namespace Account
             Dim timestamp As String
             Dim params As String
             Dim userkey As String
-            Dim oauth_signature As String
+            Dim usersecret As String
             Dim sig As String
             userkey = gblTKUserKey
-            oauth_signature = gblTKUserSecret
+            usersecret = gblTKUserSecret
             gblAccountDefault = GetTradeKingVariable("TKACCOUNTDEFAULT")
             params = ""
             timestamp = Math.Round(DateTime.UtcNow.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
 
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
-            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(oauth_signature))
+            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(usersecret))
             input = Encoding.ASCII.GetBytes(sig_str)
-            data = (hmac.ComputeHash(input))
+            data = hmac.ComputeHash(input)
             sig = System.BitConverter.ToString(data)
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
@@ -142,18 +138,18 @@ Namespace Account
             request.Method = "POST"
             request.Headers.Add("TKI_USERKEY", userkey)
             request.Headers.Add("TKI_APPKEY", api_key)
-            request.Headers.Add("TKI_TIMESTAMP", timestamp.ToString())
+            request.Headers.Add("TKI_TIMESTAMP", timestamp)
             request.Headers.Add("TKI_SIGNATURE", sig)
             request.ContentType = "application/xml"
             request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
             requestStream.Close()
             response = request.GetResponse()
-            br = response.GetResponseStream()
-            reader = New StreamReader(br)
+            responseStream = response.GetResponseStream()
+            reader = New StreamReader(responseStream)
             responseFromServer = reader.ReadToEnd()
             reader.Close()
-            br.Close()
+            responseStream.Close()
             response.Close()
             Return responseFromServer
         End Function
@@ -175,7 +171,6 @@ Namespace Account
                                                 ByVal oauth_access_secret As String, _
                                                 ByVal accountNo As String) As String
             Dim api_key As String = "YOUR_API_KEY"
-            Dim sig_key As String
             Dim sig_str As String
             Dim input As Byte()
             Dim bytes As Byte()
@@ -184,15 +179,13 @@ Namespace Account
             Dim responseStream As IO.Stream
             Dim timestamp As String
             Dim userkey As String
-            Dim oauth_signature As String
+            Dim usersecret As String
             Dim sig As String
             Dim reader As IO.StreamReader
             Dim responseFromServer As String
 
-            Dim baseAddr As Uri
-
             userkey = gblTKUserKey
-            oauth_signature = gblTKUserSecret
+            usersecret = gblTKUserSecret
             ' The account number is read from the stored setting; the accountNo parameter is not
             ' consulted.
             gblAccountDefault = GetTradeKingVariable("TKACCOUNTDEFAULT")
@@ -202,9 +195,9 @@ Namespace Account
             ' Here the signed text includes the XML body. Any change to params after this line
             ' means the body sent no longer matches the signature.
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
-            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(oauth_signature))
+            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(usersecret))
             input = Encoding.ASCII.GetBytes(sig_str)
-            data = (hmac.ComputeHash(input))
+            data = hmac.ComputeHash(input)
             sig = System.BitConverter.ToString(data)
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
@@ -217,7 +210,7 @@ Namespace Account
             request.Method = "POST"
             request.Headers.Add("TKI_USERKEY", userkey)
             request.Headers.Add("TKI_APPKEY", api_key)
-            request.Headers.Add("TKI_TIMESTAMP", timestamp.ToString())
+            request.Headers.Add("TKI_TIMESTAMP", timestamp)
             request.Headers.Add("TKI_SIGNATURE", sig)
             request.ContentType = "application/xml"
             request.ContentLength = bytes.Length
@@ -248,10 +241,10 @@ Namespace Account
                                                 ByVal accountNo As String) As String
             Dim baseAddr As Uri
 
-            Dim oauth_consumer_key As String
+            Dim api_key As String
             Dim otherHeader As String
             Dim sig_str As String
-            Dim paramsUnsorted As String
+            Dim params As String
 
             Dim timeStamp As Double
             Dim result As String = Nothing
@@ -261,19 +254,19 @@ Namespace Account
             Dim input As Byte()
             Dim hmac As HMACMD5
 
-            oauth_consumer_key = "YOUR_API_KEY"
+            api_key = "YOUR_API_KEY"
 
             Dim userkey As String = gblTKUserKey
-            Dim signature As String = gblTKUserSecret
-            paramsUnsorted = "<request><account>" & gblAccountDefault & "</account></request>"
+            Dim usersecret As String = gblTKUserSecret
+            params = "<request><account>" & gblAccountDefault & "</account></request>"
 
             ' CInt also rounds half to even. The value is held as a Double and formatted with CStr
             ' for the header.
             timeStamp = CInt((DateTime.UtcNow - New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
-            sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(paramsUnsorted & timeStamp))
-            hmac = New HMACMD5(ASCIIEncoding.ASCII.GetBytes(signature))
+            sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timeStamp))
+            hmac = New HMACMD5(ASCIIEncoding.ASCII.GetBytes(usersecret))
             input = Encoding.ASCII.GetBytes(sig_str)
-            hash = (hmac.ComputeHash(input))
+            hash = hmac.ComputeHash(input)
             sig = System.BitConverter.ToString(hash)
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
@@ -282,7 +275,7 @@ Namespace Account
 
             ' The timestamp and signature in this string must be the ones computed above, or the
             ' values will not agree.
-            otherHeader = "TKI_USERKEY=" & userkey & ",TKI_APPKEY=" & oauth_consumer_key & ",TKI_TIMESTAMP=" & CStr(timeStamp) & ",TKI_SIGNATURE=" & sig
+            otherHeader = "TKI_USERKEY=" & userkey & ",TKI_APPKEY=" & api_key & ",TKI_TIMESTAMP=" & CStr(timeStamp) & ",TKI_SIGNATURE=" & sig
 
             normalizedRequestParameters = constructGetBalanceXML()
             Try
@@ -320,7 +313,7 @@ Namespace Account
             Dim api_key As String = "YOUR_API_KEY"
             Dim sig_str As String
             Dim input As Byte()
-            Dim br As IO.Stream
+            Dim responseStream As IO.Stream
             Dim bytes As Byte()
             Dim data As Byte()
             Dim request As WebRequest
@@ -331,17 +324,17 @@ Namespace Account
             Dim timestamp As String
             Dim params As String
             Dim userkey As String
-            Dim oauth_signature As String
+            Dim usersecret As String
             Dim sig As String
             userkey = gblTKUserKey
-            oauth_signature = gblTKUserSecret
+            usersecret = gblTKUserSecret
             params = ""
             timestamp = Math.Round(DateTime.UtcNow.Subtract(New DateTime(1970, 1, 1, 0, 0, 0, 0)).TotalSeconds)
 
             sig_str = Convert.ToBase64String(UTF8Encoding.UTF8.GetBytes(params & timestamp))
-            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(oauth_signature))
+            Dim hmac As New HMACMD5(ASCIIEncoding.ASCII.GetBytes(usersecret))
             input = Encoding.ASCII.GetBytes(sig_str)
-            data = (hmac.ComputeHash(input))
+            data = hmac.ComputeHash(input)
             sig = System.BitConverter.ToString(data)
             sig = sig.Replace("-", "")
             sig = sig.ToLower()
@@ -353,18 +346,18 @@ Namespace Account
             request.Method = "POST"
             request.Headers.Add("TKI_USERKEY", userkey)
             request.Headers.Add("TKI_APPKEY", api_key)
-            request.Headers.Add("TKI_TIMESTAMP", timestamp.ToString())
+            request.Headers.Add("TKI_TIMESTAMP", timestamp)
             request.Headers.Add("TKI_SIGNATURE", sig)
             request.ContentType = "application/xml"
             request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
             requestStream.Close()
             response = request.GetResponse()
-            br = response.GetResponseStream()
-            reader = New StreamReader(br)
+            responseStream = response.GetResponseStream()
+            reader = New StreamReader(responseStream)
             responseFromServer = reader.ReadToEnd()
             reader.Close()
-            br.Close()
+            responseStream.Close()
             response.Close()
             Return responseFromServer
         End Function
@@ -393,7 +386,6 @@ Namespace Account
             ' The signature is URL-encoded so characters such as + or = survive in the query
             ' string. The method named there must be the one GenerateSignature used.
             Dim fullHTTPget As String = requestUri.ToString & "?tki_userkey=" & tki_userkey & "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timestamp + "&oauth_nonce=" + nonce + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(oauth_signature)
-            Dim encodedSignature As String = oauth.UrlEncode(oauth_signature)
 
             Dim responseText As String = Nothing
             Try
@@ -440,8 +432,6 @@ Namespace Account
             ' The method signed here must be the one passed to MakeHTTPCall below, "DELETE".
             Dim oauth_signature As String = oauth.GenerateSignature(requestUri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, _
                              "DELETE", timestamp, nonce, normalizedUrl, normalizedRequestParameters, signatureBase)
-
-            Dim fullHTTPget As String = requestUri.ToString & "?tki_userkey=" & tki_userkey & "&oauth_token=" + oauth_access_token + "&oauth_timestamp=" + timestamp + "&oauth_nonce=" + nonce + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(oauth_signature)
 
             ' The same signature, nonce and timestamp are sent in this Authorization string. The
             ' request goes to baseAddr with no query string.
