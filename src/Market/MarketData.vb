@@ -25,9 +25,9 @@ Public Class MarketData
         Dim normalizedRequestParameters As String = Nothing
         Dim verifier As String = Nothing
 
-        Dim res = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "GET", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
-        Dim finalUrl = uri.ToString() + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
-        Return oauth.MakeHTTPCall(New Uri(finalUrl), "GET", Nothing, "", timeStamp, res)
+        Dim signature = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "GET", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
+        Dim finalUrl = uri.ToString() + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(signature)
+        Return oauth.MakeHTTPCall(New Uri(finalUrl), "GET", Nothing, "", timeStamp, signature)
     End Function
 
 End Class

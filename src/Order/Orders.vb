@@ -176,15 +176,15 @@ Public Class Orders
 
         ' tki_userkey goes in the consumer key position. The order XML is not an argument here, so
         ' the body is not part of what gets signed.
-        Dim res = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
+        Dim signature = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
         ' The signature, nonce and timestamp in this header must be the same values passed to
         ' GenerateSignature above. A fresh timestamp or nonce here would no longer match what was
         ' signed. Only the signature is URL-encoded.
-        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(res) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
+        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(signature) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
         Dim xml = constructEquityOrderXML("preview", orderRequest)
         Dim responseStr As String = Nothing
         Try
-            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, res)
+            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, signature)
         Catch webEx As System.Net.WebException
             ' This exception will be raised if the server didn't return 200 - OK
             If webEx.Response IsNot Nothing Then
@@ -214,12 +214,12 @@ Public Class Orders
         Dim normalizedRequestParameters As String = Nothing
         Dim verifier As String = Nothing
 
-        Dim res = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
-        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(res) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
+        Dim signature = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
+        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(signature) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
         Dim xml = constructOptionOrderXML("preview", orderRequest)
         Dim responseStr As String = Nothing
         Try
-            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, res)
+            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, signature)
         Catch webEx As System.Net.WebException
             ' This exception will be raised if the server didn't return 200 - OK
             If webEx.Response IsNot Nothing Then
@@ -244,12 +244,12 @@ Public Class Orders
         Dim normalizedRequestParameters As String = Nothing
         Dim verifier As String = Nothing
 
-        Dim res = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
-        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(res) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
+        Dim signature = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
+        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(signature) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
         Dim xml = constructEquityOrderXML("place", orderRequest)
         Dim responseStr As String = Nothing
         Try
-            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, res)
+            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, signature)
         Catch webEx As System.Net.WebException
             ' This exception will be raised if the server didn't return 200 - OK
             If webEx.Response IsNot Nothing Then
@@ -273,12 +273,12 @@ Public Class Orders
         Dim normalizedRequestParameters As String = Nothing
         Dim verifier As String = Nothing
 
-        Dim res = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
-        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(res) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
+        Dim signature = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "POST", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
+        Dim headerInfo = "OAuth realm=,oauth_signature=" + oauth.UrlEncode(signature) + ",oauth_nonce=" + nonceStr + ",oauth_timestamp=" + timeStamp + ",oauth_version=1.0,oauth_signature_method=HMAC-SHA1,oauth_token=" + oauth_access_token + ",tki_userkey=" + tki_userkey
         Dim xml = constructOptionOrderXML("place", orderRequest)
         Dim responseStr As String = Nothing
         Try
-            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, res)
+            responseStr = oauth.MakeHTTPCall(uri, "POST", headerInfo, xml, timeStamp, signature)
         Catch webEx As System.Net.WebException
             ' This exception will be raised if the server didn't return 200 - OK
             If webEx.Response IsNot Nothing Then
@@ -327,7 +327,7 @@ Public Class Orders
         Dim normalizedRequestParameters As String = Nothing
         Dim verifier As String = Nothing
 
-        Dim res = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "GET", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
+        Dim signature = oauth.GenerateSignature(uri, tki_userkey, oauth_consumer_secret, oauth_access_token, oauth_access_secret, "GET", timeStamp, nonceStr, normalizedUrl, normalizedRequestParameters, verifier)
         Dim headerInfo As String = Nothing
         Dim responseStr As String = Nothing
         Dim finalUrl = uri.ToString()
@@ -335,13 +335,13 @@ Public Class Orders
         ' Nothing. Use "&" when a marker or count query already exists and "?" otherwise, e.g.
         ' "orderlist/123?count=25&tki_userkey=..." versus "orderlist/123?tki_userkey=...".
         If (url.Contains("?")) Then
-            finalUrl = finalUrl + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
+            finalUrl = finalUrl + "&tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(signature)
         Else
-            finalUrl = finalUrl + "?tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(res)
+            finalUrl = finalUrl + "?tki_userkey=" + tki_userkey + "&oauth_token=" + oauth.UrlEncode(oauth_access_token) + "&oauth_timestamp=" + timeStamp + "&oauth_nonce=" + nonceStr + "&oauth_version=1.0&oauth_signature_method=HMAC-SHA1&oauth_signature=" + oauth.UrlEncode(signature)
         End If
         Try
 
-            responseStr = oauth.MakeHTTPCall(New Uri(finalUrl), "GET", headerInfo, "", timeStamp, res)
+            responseStr = oauth.MakeHTTPCall(New Uri(finalUrl), "GET", headerInfo, "", timeStamp, signature)
         Catch webEx As System.Net.WebException
             ' This exception will be raised if the server didn't return 200 - OK. It is rethrown
             ' with any response left open: the caller reads its WWW-Authenticate header, then closes it.
